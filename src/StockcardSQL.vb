@@ -723,8 +723,8 @@ Friend Class StockcardSQL
         ' position and then by largest UnitSmallRatio first.
         strSQL = "Select ssm.*, si.InitAmount, us.UnitSmallID, " + _
                         " us.UnitSmallName, ul.UnitLargeID, ul.UnitLargeName, ur.UnitLargeRatio, ur.UnitSmallRatio " + _
-                        "From StockcardSelectMaterial" & staffID & " ssm, Materials m, " + _
-                        "UnitSmall us, UnitRatio ur, UnitLarge ul " + _
+                        "From (StockcardSelectMaterial" & staffID & " ssm, Materials m, " + _
+                        "UnitSmall us, UnitRatio ur, UnitLarge ul) " + _
                         " LEFT OUTER JOIN StockcardInitAmount" & staffID & " si ON si.MaterialID = ssm.MaterialID " + _
                         "Where ssm.MaterialID = m.MaterialID AND " + _
                         "m.UnitSmallID = us.UnitSmallID AND us.UnitSmallID = ur.UnitSmallID AND " + _
@@ -772,7 +772,7 @@ Friend Class StockcardSQL
         End If
 
         strSQL = "Select ssm.*, dtg.DocumentTypeGroupID, sv.MovementAmount " + _
-                        "From StockcardSelectMaterial" & staffID & " ssm, DocumentTypeGroup dtg " + _
+                        "From (StockcardSelectMaterial" & staffID & " ssm, DocumentTypeGroup dtg) " + _
                         " LEFT OUTER JOIN StockcardView" & staffID & " sv ON sv.MaterialID = ssm.MaterialID AND " + _
                         "   sv.DocumentTypeGroupID = dtg.DocumentTypeGroupID " + _
                         "Where dtg.ShowInStockcard = 1 " & hasMovementCondition & leftSaleCondition + _
@@ -794,7 +794,7 @@ Friend Class StockcardSQL
 
         'Select total sale (group sale by document group)
         strSQL = "Select ssm.*, dtg.DocumentTypeGroupID, sv.MovementAmount " + _
-                         "From StockcardSelectMaterial" & staffID & " ssm, DocumentTypeGroup dtg " + _
+                         "From (StockcardSelectMaterial" & staffID & " ssm, DocumentTypeGroup dtg) " + _
                          " LEFT OUTER JOIN StockcardView" & staffID & " sv ON sv.MaterialID = ssm.MaterialID AND  " + _
                          "  sv.DocumentTypeGroupID = dtg.DocumentTypeGroupID " + _
                          "Where dtg.ShowInStockcard = 1 AND " & strCondition + _
