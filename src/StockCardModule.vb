@@ -276,7 +276,7 @@ Public Class StockCardModule
             dateFrom = New Date(yearFrom, monthFrom, dayFrom)
             dateTo = New Date(yearTo, monthTo, dayTo)
 
-            dtStockcardColumn = StockCardViewColumn(dbUtil, docConn, True)
+            dtStockcardColumn = StockCardViewColumn(dbUtil, docConn, isDisplayCost)
 
             dtStockcardData = StockcardViewDetail(dbUtil, _
                                                   docConn, _
