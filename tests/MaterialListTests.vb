@@ -8,7 +8,7 @@ Public Class MaterialListTests
             Dim dtData = StockCardModule.MinimumStockViewDetail(db.Util, db.Conn, 1, New Date(2026, 11, 1), False, 0, 0, 0, 0, 1, False)
             Dim row = dtData.Rows.Cast(Of DataRow).Single()
             ' 10000 + 2000 - 3000 - 100 + 8400 (the count, type 7) - 500 g since 1 Nov.
-            Assert.Equal("M1 kg 20 16.8", String.Join(" ", row("MaterialCode"), row("UnitName"), row("MinimumAmount"), row("CurrentAmount")))
+            Assert.Equal("M1 kg 20 16.8", TestDatabase.Cells(row, "MaterialCode", "UnitName", "MinimumAmount", "CurrentAmount"))
         End Using
     End Sub
 

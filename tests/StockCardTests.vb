@@ -1,10 +1,7 @@
 Public Class StockCardTests
 
-    Private Shared Function Cells(ByVal row As DataRow, ByVal ParamArray names() As String) As String
-        Return String.Join(" ", names.Select(Function(n) row(n)))
-    End Function
-
-    Private Const AMOUNTS = "UnitName Init_Amount StockColumn1 Ending_Amount Actual_Amount Standard_Amount Variance_Amount VariancePercent StockColumn3 Summary_Amount"
+    Private Shared ReadOnly AMOUNTS As String() = {"UnitName", "Init_Amount", "StockColumn1", "Ending_Amount", "Actual_Amount", _
+        "Standard_Amount", "Variance_Amount", "VariancePercent", "StockColumn3", "Summary_Amount"}
 
     <Fact>
     Public Sub StockcardViewDetailGivesTheWorkedCase()
@@ -12,14 +9,14 @@ Public Class StockCardTests
             Dim dtColumn = StockCardModule.StockCardViewColumn(db.Util, db.Conn)
             Dim dtData = StockCardModule.StockcardViewDetail(db.Util, db.Conn, dtColumn, False, False, "1", New Date(2026, 11, 1), _
                 New Date(2026, 11, 30), False, -1, -1, 0, 0, 0, 0, 1, False)
-            Assert.Equal("kg 10 2 8.4 3.6 3 0.6 20 -0.1 -0.1", Cells(TestDatabase.Row(dtData, "M1"), AMOUNTS.Split(" "c)))
+            Assert.Equal("kg 10 2 8.4 3.6 3 0.6 20 -0.1 -0.1", TestDatabase.Cells(TestDatabase.Row(dtData, "M1"), AMOUNTS))
         End Using
     End Sub
 
     <Fact>
     Public Sub CreateStockCardForBackOfficeGivesCosts()
         Using db = TestDatabase.WorkedCase()
-            Assert.Equal("50 10 500 420", Cells(TestDatabase.Row(db.Card(), "M1"), "PricePerUnit", "Init_Amount", "Init_Cost", "Ending_Cost"))
+            Assert.Equal("50 10 500 420", TestDatabase.Cells(TestDatabase.Row(db.Card(), "M1"), "PricePerUnit", "Init_Amount", "Init_Cost", "Ending_Cost"))
         End Using
     End Sub
 
@@ -28,7 +25,7 @@ Public Class StockCardTests
         Using db = TestDatabase.WorkedCase()
             Dim dtData = db.Card(cost:=False)
             Assert.DoesNotContain(dtData.Columns.Cast(Of DataColumn), Function(c) c.ColumnName.Contains("Cost") OrElse c.ColumnName = "PricePerUnit")
-            Assert.Equal("kg 10 2 8.4 3.6 3 0.6 20 -0.1 -0.1", Cells(TestDatabase.Row(dtData, "M1"), AMOUNTS.Split(" "c)))
+            Assert.Equal("kg 10 2 8.4 3.6 3 0.6 20 -0.1 -0.1", TestDatabase.Cells(TestDatabase.Row(dtData, "M1"), AMOUNTS))
         End Using
     End Sub
 
@@ -36,9 +33,9 @@ Public Class StockCardTests
     Public Sub OpeningIsType10OnTheFirstElseTheSignedSumFromTheFirst()
         Using db = TestDatabase.WorkedCase()
             db.Doc(7, 1, 1, 0, 1, 700)
-            Assert.Equal("10 2.7", Cells(TestDatabase.Row(db.Card(), "M1"), "Init_Amount", "StockColumn1"))
+            Assert.Equal("10 2.7", TestDatabase.Cells(TestDatabase.Row(db.Card(), "M1"), "Init_Amount", "StockColumn1"))
             ' From 11 Nov: 10000 + 700 + 2000 - 3000 before it, no sale after it, so no percent.
-            Assert.Equal("kg 9.7  9.1 0.6 0 0.6 - -0.1 -0.1", Cells(TestDatabase.Row(db.Card(dayFrom:=11), "M1"), AMOUNTS.Split(" "c)))
+            Assert.Equal("kg 9.7  9.1 0.6 0 0.6 - -0.1 -0.1", TestDatabase.Cells(TestDatabase.Row(db.Card(dayFrom:=11), "M1"), AMOUNTS))
         End Using
     End Sub
 
@@ -53,11 +50,11 @@ Public Class StockCardTests
             db.Doc(8, 8, 30, 7, 1, -200)
             Dim dtData = db.Card()
             ' M2 is counted with no adjustment, M3 is not counted.
-            Assert.Equal("8.4 0 0 - ", String.Join(" ", Cells(TestDatabase.Row(dtData, "M1"), "Ending_Amount"), _
-                Cells(TestDatabase.Row(dtData, "M2"), "Ending_Amount", "Variance_Amount", "VariancePercent"), _
-                Cells(TestDatabase.Row(dtData, "M3"), "Ending_Amount")))
+            Assert.Equal("8.4 0 0 - ", String.Join(" ", TestDatabase.Cells(TestDatabase.Row(dtData, "M1"), "Ending_Amount"), _
+                TestDatabase.Cells(TestDatabase.Row(dtData, "M2"), "Ending_Amount", "Variance_Amount", "VariancePercent"), _
+                TestDatabase.Cells(TestDatabase.Row(dtData, "M3"), "Ending_Amount")))
             dtData = db.Card(daily:=True)
-            Assert.Equal("8.7 ", String.Join(" ", Cells(TestDatabase.Row(dtData, "M1"), "Ending_Amount"), Cells(TestDatabase.Row(dtData, "M2"), "Ending_Amount")))
+            Assert.Equal("8.7 ", String.Join(" ", TestDatabase.Cells(TestDatabase.Row(dtData, "M1"), "Ending_Amount"), TestDatabase.Cells(TestDatabase.Row(dtData, "M2"), "Ending_Amount")))
         End Using
     End Sub
 
@@ -68,9 +65,9 @@ Public Class StockCardTests
             db.Insert("UnitRatio", 1, 2, 2000, 1, 0)
             db.Insert("MaterialDocumentTypeUnitSettingShop", 1, 2)
             db.Insert("MaterialDocumentTypeUnitSetting", 1, 2, 7, 1, 2, 1)
-            Assert.Equal("kg 10", Cells(TestDatabase.Row(db.Card(), "M1"), "UnitName", "Init_Amount"))
+            Assert.Equal("kg 10", TestDatabase.Cells(TestDatabase.Row(db.Card(), "M1"), "UnitName", "Init_Amount"))
             db.Util.sqlExecute("Update Property Set EnableDocGroupSetting = 1", db.Conn)
-            Assert.Equal("box 5 100", Cells(TestDatabase.Row(db.Card(), "M1"), "UnitName", "Init_Amount", "PricePerUnit"))
+            Assert.Equal("box 5 100", TestDatabase.Cells(TestDatabase.Row(db.Card(), "M1"), "UnitName", "Init_Amount", "PricePerUnit"))
         End Using
     End Sub
 
@@ -97,7 +94,7 @@ Public Class StockCardTests
             Assert.Equal({"M1 1 1 500", "-1 1 1 500", "M2 1 2 50", "-1 1 2 50", "-1 1 -1 550", "M3 2 3 100", "M4 2 3 ", _
                           "-1 2 3 100", "-1 2 -1 100", "-1 -1 -1 650"}, _
                          dtData.Rows.Cast(Of DataRow).Select(Function(r) If(CStr(r("MaterialID")) = "-1", "-1", r("MaterialCode")) & " " & _
-                            Cells(r, "MaterialGroupID", "MaterialDeptID", "Init_Cost")))
+                            TestDatabase.Cells(r, "MaterialGroupID", "MaterialDeptID", "Init_Cost")))
         End Using
     End Sub
 

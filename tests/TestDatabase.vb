@@ -103,6 +103,10 @@ Public Class TestDatabase
         Return dtData.Select("MaterialCode = '" & code & "'").Single()
     End Function
 
+    Public Shared Function Cells(ByVal row As DataRow, ByVal ParamArray names() As String) As String
+        Return String.Join(" ", names.Select(Function(n) row(n)))
+    End Function
+
     Public Shared Function Codes(ByVal dtData As DataTable) As String
         Return String.Join(",", dtData.Rows.Cast(Of DataRow).Select(Function(r) r("MaterialCode")))
     End Function
