@@ -776,7 +776,7 @@ Friend Class StockcardSQL
                         " LEFT OUTER JOIN StockcardView" & staffID & " sv ON sv.MaterialID = ssm.MaterialID AND " + _
                         "   sv.DocumentTypeGroupID = dtg.DocumentTypeGroupID " + _
                         "Where dtg.ShowInStockcard = 1 " & hasMovementCondition & leftSaleCondition + _
-                        "Order by ssm.MaterialOrdering, dtg.Ordering "
+                        "Order by ssm.MaterialOrdering, dtg.Ordering, dtg.DocumentTypeGroupID "
         Return dbUtil.List(strSQL, objCnn)
     End Function
 

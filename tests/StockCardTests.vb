@@ -26,6 +26,12 @@ Public Class StockCardTests
             Dim dtData = db.Card(cost:=False)
             Assert.DoesNotContain(dtData.Columns.Cast(Of DataColumn), Function(c) c.ColumnName.Contains("Cost") OrElse c.ColumnName = "PricePerUnit")
             Assert.Equal("kg 10 2 8.4 3.6 3 0.6 20 -0.1 -0.1", TestDatabase.Cells(TestDatabase.Row(dtData, "M1"), AMOUNTS))
+            ' Group 0 shares group 1's Ordering, and its column comes first.
+            db.Insert("DocumentTypeGroup", 0, "Transfer", "Transfers", 1, 1)
+            db.Insert("DocumentType", 11, 1, 1, 0, 1)
+            db.Insert("DocumentTypeGroupValue", 0, 11)
+            db.Doc(7, 11, 5, 0, 1, 7000)
+            Assert.Equal("7 2", TestDatabase.Cells(TestDatabase.Row(db.Card(cost:=False), "M1"), "StockColumn0", "StockColumn1"))
         End Using
     End Sub
 
