@@ -719,16 +719,17 @@ Friend Class StockcardSQL
             strCondition = " AND ((ssm.Deleted = 0) OR ((ssm.Deleted = 1) AND (ssm.HasMovement = 1))) "
         End If
 
-        ' Gives one row per non-deleted unit ratio of each material, ordered by report
-        ' position and then by largest UnitSmallRatio first.
+        ' Gives one row per non-deleted unit ratio of each material, or one row with null units
+        ' when it has none, ordered by report position and then by largest UnitSmallRatio first.
+        ' Every selected material is kept, as in the other queries walked beside this one.
         strSQL = "Select ssm.*, si.InitAmount, us.UnitSmallID, " + _
                         " us.UnitSmallName, ul.UnitLargeID, ul.UnitLargeName, ur.UnitLargeRatio, ur.UnitSmallRatio " + _
-                        "From (StockcardSelectMaterial" & staffID & " ssm, Materials m, " + _
-                        "UnitSmall us, UnitRatio ur, UnitLarge ul) " + _
+                        "From (StockcardSelectMaterial" & staffID & " ssm, Materials m) " + _
                         " LEFT OUTER JOIN StockcardInitAmount" & staffID & " si ON si.MaterialID = ssm.MaterialID " + _
-                        "Where ssm.MaterialID = m.MaterialID AND " + _
-                        "m.UnitSmallID = us.UnitSmallID AND us.UnitSmallID = ur.UnitSmallID AND " + _
-                        " ur.UnitLargeID = ul.UnitLargeID AND ur.Deleted = 0 " & strCondition + _
+                        " LEFT OUTER JOIN UnitSmall us ON m.UnitSmallID = us.UnitSmallID " + _
+                        " LEFT OUTER JOIN UnitRatio ur ON us.UnitSmallID = ur.UnitSmallID AND ur.Deleted = 0 " + _
+                        " LEFT OUTER JOIN UnitLarge ul ON ur.UnitLargeID = ul.UnitLargeID " + _
+                        "Where ssm.MaterialID = m.MaterialID " & strCondition + _
                         "Order by ssm.MaterialOrdering, ur.UnitSmallRatio DESC "
         Return dbUtil.List(strSQL, objCnn)
 

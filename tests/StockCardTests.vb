@@ -74,6 +74,14 @@ Public Class StockCardTests
             Assert.Equal("kg 10", TestDatabase.Cells(TestDatabase.Row(db.Card(), "M1"), "UnitName", "Init_Amount"))
             db.Util.sqlExecute("Update Property Set EnableDocGroupSetting = 1", db.Conn)
             Assert.Equal("box 5 100", TestDatabase.Cells(TestDatabase.Row(db.Card(), "M1"), "UnitName", "Init_Amount", "PricePerUnit"))
+            ' M2's unit has no ratio, so it shows in its small unit, and M3 after it keeps its receipt.
+            db.Insert("UnitSmall", 2, "pc")
+            db.Insert("Materials", 2, 1, "M2", "Eggs", 2, 0, 0)
+            db.Insert("Materials", 3, 1, "M3", "Salt", 1, 0, 0)
+            db.Doc(7, 1, 5, 0, 2, 6, 3, 1000)
+            Dim dtData = db.Card()
+            Assert.Equal("pc 6 kg 1", TestDatabase.Cells(TestDatabase.Row(dtData, "M2"), "UnitName", "StockColumn1") & " " & _
+                TestDatabase.Cells(TestDatabase.Row(dtData, "M3"), "UnitName", "StockColumn1"))
         End Using
     End Sub
 
