@@ -63,7 +63,7 @@ Friend Class StockcardSQL
                         "From MaterialDocumentTypeUnitSetting md, UnitSmall us, UnitLarge ul, UnitRatio ur " + _
                         "Where md.MaterialID = " & materialID & " AND " + _
                         "md.SettingGroupID = " & settingGroupID & " AND " + _
-                        " md.DocumentTypeID = " & 7 & " AND " + _
+                        " md.DocumentTypeID = " & DOCUMENTTYPE_MONTHLYSTOCK & " AND " + _
                         "ul.UnitLargeID = md.SelectUnitLargeID AND " + _
                         " us.UnitSmallID = md.UnitSmallID AND " + _
                         "ur.Deleted = 0 AND " + _
@@ -387,7 +387,7 @@ Friend Class StockcardSQL
         ' their units from that setting. The rest fall back below to their base small unit.
         ' The IN / NOT IN split keeps any material from being filled from both sources.
         strSQL = "Select Distinct m.MaterialID From StockcardSelectMaterial" & staffID & " m, MaterialDocumentTypeUnitSetting md Where m.MaterialID = md.MaterialID AND md.SettingGroupID = " & settingGroupId & " AND " + _
-                           " md.DocumentTypeID = " & 7
+                           " md.DocumentTypeID = " & DOCUMENTTYPE_MONTHLYSTOCK
 
         dtbData = dbUtil.List(strSQL, objCnn)
         strMaterialID = ""
@@ -408,7 +408,7 @@ Friend Class StockcardSQL
                             "From MaterialDocumentTypeUnitSetting md, UnitSmall us, UnitLarge ul, UnitRatio ur " + _
                             "Where md.MaterialID IN (" & strMaterialID & ") AND " + _
                             "md.SettingGroupID = " & settingGroupId & " AND " + _
-                            " md.DocumentTypeID = " & 7 & " AND " + _
+                            " md.DocumentTypeID = " & DOCUMENTTYPE_MONTHLYSTOCK & " AND " + _
                             "ul.UnitLargeID = md.SelectUnitLargeID AND " + _
                             " us.UnitSmallID = md.UnitSmallID AND " + _
                             "ur.Deleted = 0 AND " + _
@@ -582,9 +582,9 @@ Friend Class StockcardSQL
         Dim strDeclareDoc As String
         ' Monthly stock uses declared documents of type 7. Daily stock uses types 24 and 30.
         If isDailyStock = False Then
-            strDeclareDoc = CStr(7)
+            strDeclareDoc = CStr(DOCUMENTTYPE_MONTHLYSTOCK)
         Else
-            strDeclareDoc = CStr(24) & ", " & CStr(30)
+            strDeclareDoc = CStr(DOCUMENTTYPE_DAILYSTOCK) & ", " & CStr(DOCUMENTTYPE_WEEKLYSTOCK)
         End If
 
         ' Collects approved documents that refer back to an approved declared document dated
@@ -613,7 +613,7 @@ Friend Class StockcardSQL
         ' These are the materials named on the declared document itself. Monthly stock reads
         ' them from DocDetail, daily stock from StockDetailHistory.
         If isDailyStock = False Then
-            strDeclareDoc = CStr(7)
+            strDeclareDoc = CStr(DOCUMENTTYPE_MONTHLYSTOCK)
             strSQL = "Insert INTO StockcardAdjustMaterialTemp" & staffID & "(MaterialID) " + _
                             "Select Distinct dd.ProductID " + _
                             "From Document d, DocDetail dd " + _
@@ -625,7 +625,7 @@ Friend Class StockcardSQL
             dbUtil.sqlExecute(strSQL, objCnn)
 
         Else
-            strDeclareDoc = CStr(24) & ", " & CStr(30)
+            strDeclareDoc = CStr(DOCUMENTTYPE_DAILYSTOCK) & ", " & CStr(DOCUMENTTYPE_WEEKLYSTOCK)
             strSQL = "Insert INTO StockcardAdjustMaterialTemp" & staffID & "(MaterialID) " + _
                             "Select Distinct sd.MaterialID " + _
                             "From Document d, StockDetailHistory sd " + _
@@ -983,7 +983,7 @@ Friend Class StockcardSQL
         End If
 
         strSQL = "Select Distinct m.MaterialID From StockcardForMinimum" & staffID & " m, MaterialDocumentTypeUnitSetting md Where m.MaterialID = md.MaterialID AND md.SettingGroupID = " & settingGroupID & " AND " + _
-                          " md.DocumentTypeID = " & 7
+                          " md.DocumentTypeID = " & DOCUMENTTYPE_MONTHLYSTOCK
 
         dtbData = dbUtil.List(strSQL, objCnn)
         strMaterialID = ""
@@ -1004,7 +1004,7 @@ Friend Class StockcardSQL
                             "From MaterialDocumentTypeUnitSetting md, UnitSmall us, UnitLarge ul, UnitRatio ur " + _
                             "Where md.MaterialID IN (" & strMaterialID & ") AND " + _
                             "md.SettingGroupID = " & settingGroupID & " AND " + _
-                            " md.DocumentTypeID = " & 7 & " AND " + _
+                            " md.DocumentTypeID = " & DOCUMENTTYPE_MONTHLYSTOCK & " AND " + _
                             "ul.UnitLargeID = md.SelectUnitLargeID AND " + _
                             " us.UnitSmallID = md.UnitSmallID AND " + _
                             "ur.Deleted = 0 AND " + _
