@@ -389,28 +389,27 @@ Public Class StockCardModule
                                           ByVal orderMaterial As Integer, _
                                           ByVal staffID As Integer, _
                                           ByVal enableDocumentGroupSetting As Boolean) As DataTable
-        ' Defaults are no cost columns, two decimals and no totals. The CType calls keep each
-        ' value as it is.
+        ' Defaults are no cost columns, two decimals and no totals.
         Return StockcardViewDetail(dbUtil, _
                                    docConn, _
-                                   CType(dtStockcardColumn, DataTable), _
-                                    CType(isListMaterialFromMonthlyStock, Boolean), _
-                                    CType(viewOnlyMaterialHasMovement, Boolean), _
-                                    CType(groupOfInvID, String), _
-                                    CType(dateFrom, Date), _
-                                    CType(dateTo, Date), _
-                                    CType(endingFromDailyStock, Boolean), _
-                                    CType(materialGroupID, Integer), _
-                                    CType(materialDeptID, Integer), _
-                                    CType(orderingType, Integer), _
-                                    CType(orderGroup, Integer), _
-                                    CType(orderDept, Integer), _
-                                    CType(orderMaterial, Integer), _
-                                    CType(staffID, Integer), _
-                                    CType(enableDocumentGroupSetting, Boolean), _
-                                    False, _
-                                    2, _
-                                    False)
+                                   dtStockcardColumn, _
+                                   isListMaterialFromMonthlyStock, _
+                                   viewOnlyMaterialHasMovement, _
+                                   groupOfInvID, _
+                                   dateFrom, _
+                                   dateTo, _
+                                   endingFromDailyStock, _
+                                   materialGroupID, _
+                                   materialDeptID, _
+                                   orderingType, _
+                                   orderGroup, _
+                                   orderDept, _
+                                   orderMaterial, _
+                                   staffID, _
+                                   enableDocumentGroupSetting, _
+                                   False, _
+                                   2, _
+                                   False)
     End Function
 
     ''' <summary>
