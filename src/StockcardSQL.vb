@@ -223,7 +223,7 @@ Friend Class StockcardSQL
     ''' Drops the tables built for the summary. IF EXISTS lets it run even when some of them
     ''' were never created.
     ''' </summary>
-    Public Shared Function DropStockcardSummaryTempTable(ByVal dbUtil As CDBUtil, ByVal objCnn As OdbcConnection, ByVal staffID As Integer) As DataTable
+    Public Shared Sub DropStockcardSummaryTempTable(ByVal dbUtil As CDBUtil, ByVal objCnn As OdbcConnection, ByVal staffID As Integer)
 
         Dim strSQL As String
         strSQL = "Drop Table If Exists StockcardSelectMaterial" & staffID & ";"
@@ -244,7 +244,7 @@ Friend Class StockcardSQL
         strSQL = "Drop Table If Exists StockcardEndingAmount" & staffID & ";"
         dbUtil.sqlExecute(strSQL, objCnn)
 
-    End Function
+    End Sub
 
 
     ''' <summary>
@@ -252,7 +252,7 @@ Friend Class StockcardSQL
     ''' opening balances, movements per document type group and the HasMovement flag. This must
     ''' run before the query functions below, which read these tables.
     ''' </summary>
-    Public Shared Function CreateStockcardSummaryTempTable(ByVal dbUtil As CDBUtil, ByVal objCnn As OdbcConnection, ByVal isListMaterialFromMonthlyStock As Boolean, ByVal groupOfInvID As String, ByVal dateFrom As Date, ByVal dateTo As Date, ByVal groupID As Integer, ByVal deptID As Integer, ByVal langID As Integer, ByVal staffID As Integer, ByVal viewOnlyHasMovement As Boolean, ByVal orderType As Integer, ByVal orderGroup As Integer, ByVal orderDept As Integer, ByVal orderMaterial As Integer, ByVal EnableDocGroupSetting As Boolean) As Integer
+    Public Shared Sub CreateStockcardSummaryTempTable(ByVal dbUtil As CDBUtil, ByVal objCnn As OdbcConnection, ByVal isListMaterialFromMonthlyStock As Boolean, ByVal groupOfInvID As String, ByVal dateFrom As Date, ByVal dateTo As Date, ByVal groupID As Integer, ByVal deptID As Integer, ByVal langID As Integer, ByVal staffID As Integer, ByVal viewOnlyHasMovement As Boolean, ByVal orderType As Integer, ByVal orderGroup As Integer, ByVal orderDept As Integer, ByVal orderMaterial As Integer, ByVal EnableDocGroupSetting As Boolean)
 
         Dim strSQL, strOrdering, strDateFrom, strDateTo As String
         Dim i As Integer
@@ -555,11 +555,11 @@ Friend Class StockcardSQL
             dbUtil.sqlExecute(strSQL, objCnn)
         End If
 
-    End Function
+    End Sub
 
 
     'CreateStockcardAdjustTempTable
-    Public Shared Function CreateStockcardAdjustEndingTempTable(ByVal dbUtil As CDBUtil, ByVal objCnn As OdbcConnection, ByVal groupOfInvID As String, ByVal documentDate As Date, ByVal staffID As Integer, ByVal isDailyStock As Boolean) As Integer
+    Public Shared Sub CreateStockcardAdjustEndingTempTable(ByVal dbUtil As CDBUtil, ByVal objCnn As OdbcConnection, ByVal groupOfInvID As String, ByVal documentDate As Date, ByVal staffID As Integer, ByVal isDailyStock As Boolean)
 
         ' Needs StockcardSelectMaterial + staffID, which the ending amount insert joins on, so
         ' CreateStockcardSummaryTempTable must run first.
@@ -705,7 +705,7 @@ Friend Class StockcardSQL
         strSQL = "Drop Table If Exists StockcardAdjustMaterialTemp" & staffID & ";"
         dbUtil.sqlExecute(strSQL, objCnn)
 
-    End Function
+    End Sub
 
     '******************************
     'Query Stockcard table
