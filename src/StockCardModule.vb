@@ -441,9 +441,9 @@ Public Class StockCardModule
                                             ByVal isCalculateSummaryData As Boolean) As DataTable
         Dim dtInitAmount As DataTable
         Dim dtEndingAmount As DataTable
-        Dim dtData As DataTable
-        Dim dtDataDetail As DataTable
-        Dim dtDataDetailSale As DataTable
+        Dim dtSaleAmount As DataTable
+        Dim dtMovementBeforeSale As DataTable
+        Dim dtMovementAfterSale As DataTable
         Dim dtMaterialUnit As DataTable
         Dim dtMaterialPrice As DataTable
         Dim dtStockcardData As DataTable
@@ -457,7 +457,7 @@ Public Class StockCardModule
         Dim i As Integer
         Dim iUnit As Integer
         Dim dataIndex As Integer
-        Dim fInit, fMovement, fSale, fEnding, fActual, fAdjust, fUnitRatio, fVariance As Decimal
+        Dim fInit, fMovement, fMovementBeforeSale, fSale, fEnding, fActual, fAdjust, fUnitRatio, fVariance As Decimal
         Dim hasAdjust As Boolean
         Dim rowData As DataRow
         Dim inventoryIDStr As String
@@ -470,7 +470,7 @@ Public Class StockCardModule
             strFormatDecimal &= "#"
         Next
 
-        Dim inventoryID, inventoryDeptID, inventoryGroupID As Integer
+        Dim currentMaterialID, currentMaterialDeptID, currentMaterialGroupID As Integer
 
         Dim fMovementAfterSale, fPricePerUnit, fPrice As Decimal
 
@@ -517,10 +517,10 @@ Public Class StockCardModule
 
         ' The True result fills the before-sale group columns and the False result the after-sale
         ' ones.
-        dtDataDetail = StockcardSQL.StockcardMovementAmountDetail(dbUtil, docConn, staffID, viewOnlyMaterialHasMovement, True)
-        dtDataDetailSale = StockcardSQL.StockcardMovementAmountDetail(dbUtil, docConn, staffID, viewOnlyMaterialHasMovement, False)
+        dtMovementBeforeSale = StockcardSQL.StockcardMovementAmountDetail(dbUtil, docConn, staffID, viewOnlyMaterialHasMovement, True)
+        dtMovementAfterSale = StockcardSQL.StockcardMovementAmountDetail(dbUtil, docConn, staffID, viewOnlyMaterialHasMovement, False)
 
-        dtData = StockcardSQL.StockcardSaleAmountDetail(dbUtil, docConn, staffID, viewOnlyMaterialHasMovement)
+        dtSaleAmount = StockcardSQL.StockcardSaleAmountDetail(dbUtil, docConn, staffID, viewOnlyMaterialHasMovement)
 
         dtMaterialUnit = StockcardSQL.StockcardMaterialUnit(dbUtil, docConn, staffID)
 
@@ -573,18 +573,18 @@ Public Class StockCardModule
         ' the rows of one material must be adjacent. Changing iRow inside the For moves the loop
         ' on, and Exit For ends the report when the skip runs past the last row.
         For iRow = 0 To dtInitAmount.Rows.Count - 1
-            While (inventoryID = dtInitAmount.Rows(iRow).Item("MaterialID"))
+            While (currentMaterialID = dtInitAmount.Rows(iRow).Item("MaterialID"))
                 iRow = iRow + 1
                 If (iRow >= dtInitAmount.Rows.Count) Then Exit For
             End While
-            inventoryID = CType(dtInitAmount.Rows(iRow).Item("MaterialID"), Integer)
+            currentMaterialID = CType(dtInitAmount.Rows(iRow).Item("MaterialID"), Integer)
 
             ' Totals need dtInitAmount sorted so that each department's rows are contiguous and
             ' lie in one group. The department check runs before the group check. That way a
             ' closing department row is emitted and added into its group before the group row is
             ' emitted and added into the grand total.
             If (isCalculateSummaryData) Then
-                If (inventoryDeptID <> dtInitAmount.Rows(iRow).Item("MaterialDeptID")) Then
+                If (currentMaterialDeptID <> dtInitAmount.Rows(iRow).Item("MaterialDeptID")) Then
                     ' No total row exists yet before the first material.
                     If (iRow <> 0) Then
                         InsertStockSummaryDataIntoStockcardDataTable(rowSummaryByDept, _
@@ -616,10 +616,10 @@ Public Class StockCardModule
                         End If
                     Next
 
-                    inventoryDeptID = CType(dtInitAmount.Rows(iRow).Item("MaterialDeptID"), Integer)
+                    currentMaterialDeptID = CType(dtInitAmount.Rows(iRow).Item("MaterialDeptID"), Integer)
                 End If
 
-                If (inventoryGroupID <> dtInitAmount.Rows(iRow).Item("MaterialGroupID")) Then
+                If (currentMaterialGroupID <> dtInitAmount.Rows(iRow).Item("MaterialGroupID")) Then
                     If (iRow <> 0) Then
                         InsertStockSummaryDataIntoStockcardDataTable(rowSummaryByGroup, _
                                                                  dtStockcardColumn, _
@@ -651,7 +651,7 @@ Public Class StockCardModule
                         End If
                     Next
 
-                    inventoryGroupID = CType(dtInitAmount.Rows(iRow).Item("MaterialGroupID"), Integer)
+                    currentMaterialGroupID = CType(dtInitAmount.Rows(iRow).Item("MaterialGroupID"), Integer)
                 End If
             End If
 
@@ -677,7 +677,7 @@ Public Class StockCardModule
             fUnitRatio = Decimal.One
 
             For i = 0 To dtMaterialUnit.Rows.Count - 1
-                If (inventoryID = dtMaterialUnit.Rows(i).Item("MaterialID")) Then
+                If (currentMaterialID = dtMaterialUnit.Rows(i).Item("MaterialID")) Then
                     iUnit = i
                     fUnitRatio = CType(dtMaterialUnit.Rows(i).Item("UnitSmallRatio"), Decimal)
                     Exit For
@@ -687,7 +687,7 @@ Public Class StockCardModule
             If (isDisplayPriceColumn) Then
                 fPricePerUnit = Decimal.Zero
                 For i = 0 To dtMaterialPrice.Rows.Count - 1
-                    If (inventoryID = dtMaterialPrice.Rows(i).Item("MaterialID")) Then
+                    If (currentMaterialID = dtMaterialPrice.Rows(i).Item("MaterialID")) Then
                         fPricePerUnit = CType(dtMaterialPrice.Rows(i).Item("PricePerUnit"), Decimal)
                         Exit For
                     End If
@@ -726,21 +726,20 @@ Public Class StockCardModule
 
             ' The n-th detail row of a material fills the n-th before-sale group column. The query
             ' must therefore return one row per group, in column order and with no gaps; a missing
-            ' row shifts every later value one group to the left. fAdjust is the sum of these
-            ' before-sale movements, not the stock adjustment.
-            fAdjust = Decimal.Zero
+            ' row shifts every later value one group to the left.
+            fMovementBeforeSale = Decimal.Zero
             dataIndex = 0
             ' iMvRow only moves forward and is set at the first row of the next material. When the
             ' table ends inside this material, iMvRow stays where it was. The next material then
             ' stops at once on that old row, which holds another MaterialID.
-            For i = iMvRow To dtDataDetail.Rows.Count - 1
-                If (dtDataDetail.Rows(i).Item("MaterialID") <> dtInitAmount.Rows(iRow).Item("MaterialID")) Then
+            For i = iMvRow To dtMovementBeforeSale.Rows.Count - 1
+                If (dtMovementBeforeSale.Rows(i).Item("MaterialID") <> dtInitAmount.Rows(iRow).Item("MaterialID")) Then
                     iMvRow = i
                     Exit For
                 End If
 
-                If (Not IsDBNull(dtDataDetail.Rows(i).Item("MovementAmount"))) Then
-                    fMovement = CType(dtDataDetail.Rows(i).Item("MovementAmount"), Decimal)
+                If (Not IsDBNull(dtMovementBeforeSale.Rows(i).Item("MovementAmount"))) Then
+                    fMovement = CType(dtMovementBeforeSale.Rows(i).Item("MovementAmount"), Decimal)
                     strResult = Format(fMovement / fUnitRatio, strFormatDecimal)
                 Else
                     fMovement = Decimal.Zero
@@ -769,20 +768,20 @@ Public Class StockCardModule
                     dataIndex = dataIndex + 1
                 End If
 
-                fAdjust = fAdjust + fMovement
+                fMovementBeforeSale = fMovementBeforeSale + fMovement
             Next
 
             ' Standard usage sums the absolute sale movements, so it is never negative, whatever
             ' sign the sale rows carry.
             fSale = Decimal.Zero
-            For i = iSaleRow To dtData.Rows.Count - 1
-                If (dtData.Rows(i).Item("MaterialID") <> dtInitAmount.Rows(iRow).Item("MaterialID")) Then
+            For i = iSaleRow To dtSaleAmount.Rows.Count - 1
+                If (dtSaleAmount.Rows(i).Item("MaterialID") <> dtInitAmount.Rows(iRow).Item("MaterialID")) Then
                     iSaleRow = i
                     Exit For
                 End If
 
-                If (Not IsDBNull(dtData.Rows(i).Item("MovementAmount"))) Then
-                    fMovement = CType(dtData.Rows(i).Item("MovementAmount"), Decimal)
+                If (Not IsDBNull(dtSaleAmount.Rows(i).Item("MovementAmount"))) Then
+                    fMovement = CType(dtSaleAmount.Rows(i).Item("MovementAmount"), Decimal)
                 Else
                     fMovement = Decimal.Zero
                 End If
@@ -813,17 +812,17 @@ Public Class StockCardModule
             ' advances while such columns exist. The sum of those rows goes to the column right
             ' after the last group, which is Summary. When the table has no rows at all,
             ' fMovementAfterSale keeps its initial zero and these cells are never set.
-            If (dtDataDetailSale.Rows.Count > 0) Then
+            If (dtMovementAfterSale.Rows.Count > 0) Then
                 fMovementAfterSale = Decimal.Zero
                 dataIndex = 0
-                For i = iSMvRow To dtDataDetailSale.Rows.Count - 1
-                    If (dtDataDetailSale.Rows(i).Item("MaterialID") <> dtInitAmount.Rows(iRow).Item("MaterialID")) Then
+                For i = iSMvRow To dtMovementAfterSale.Rows.Count - 1
+                    If (dtMovementAfterSale.Rows(i).Item("MaterialID") <> dtInitAmount.Rows(iRow).Item("MaterialID")) Then
                         iSMvRow = i
                         Exit For
                     End If
 
-                    If (Not IsDBNull(dtDataDetailSale.Rows(i).Item("MovementAmount"))) Then
-                        fMovement = CType(dtDataDetailSale.Rows(i).Item("MovementAmount"), Decimal)
+                    If (Not IsDBNull(dtMovementAfterSale.Rows(i).Item("MovementAmount"))) Then
+                        fMovement = CType(dtMovementAfterSale.Rows(i).Item("MovementAmount"), Decimal)
                         strResult = Format(fMovement / fUnitRatio, strFormatDecimal)
                     Else
                         fMovement = Decimal.Zero
@@ -920,15 +919,15 @@ Public Class StockCardModule
                 End If
 
                 If (Not IsDBNull(dtEndingAmount.Rows(i).Item("AdjustAmount"))) Then
-                    fPrice = CType(dtEndingAmount.Rows(i).Item("AdjustAmount"), Decimal)
+                    fAdjust = CType(dtEndingAmount.Rows(i).Item("AdjustAmount"), Decimal)
                     hasAdjust = True
                 Else
-                    fPrice = Decimal.Zero
+                    fAdjust = Decimal.Zero
                 End If
                 ' Ending = init + before-sale movements + after-sale movements + adjust amount -
                 ' standard usage. Example: init 100, receipts 50, no after-sale rows, adjust -5
                 ' and sales 60 give an ending of 85.
-                fEnding = fInit + fAdjust + fMovementAfterSale + fPrice - fSale
+                fEnding = fInit + fMovementBeforeSale + fMovementAfterSale + fAdjust - fSale
             Next
 
             If (hasAdjust) Then
@@ -953,7 +952,7 @@ Public Class StockCardModule
                 ' Actual usage leaves out after-sale movements. Continuing the example: 100 + 50 -
                 ' 85 = 65. Variance is then 65 - 60 = 5, and the percent is 5 / 60 * 100 = 8.33
                 ' with two decimals.
-                fActual = fInit + fAdjust - fEnding
+                fActual = fInit + fMovementBeforeSale - fEnding
                 If (colActualAmount <> -1) Then
                     rowData(dtStockcardColumn.Rows(colActualAmount).Item("ColumnName")) = _
                         Format(fActual / fUnitRatio, strFormatDecimal)
