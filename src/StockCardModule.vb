@@ -1056,37 +1056,37 @@ Public Class StockCardModule
                                                                     ByRef dtStockData As DataTable)
         Dim iColumn As Integer
         '************* Insert data row at end of Data Table *************************
-        Dim rDataSummaryByDept As DataRow
+        Dim rDataSummary As DataRow
 
-        rDataSummaryByDept = dtStockData.NewRow
+        rDataSummary = dtStockData.NewRow
 
-        rDataSummaryByDept("MaterialGroupID") = rSummaryData("MaterialGroupID")
-        rDataSummaryByDept("MaterialGroupCode") = rSummaryData("MaterialGroupCode")
-        rDataSummaryByDept("MaterialGroupName") = rSummaryData("MaterialGroupName")
+        rDataSummary("MaterialGroupID") = rSummaryData("MaterialGroupID")
+        rDataSummary("MaterialGroupCode") = rSummaryData("MaterialGroupCode")
+        rDataSummary("MaterialGroupName") = rSummaryData("MaterialGroupName")
 
-        rDataSummaryByDept("MaterialDeptID") = rSummaryData("MaterialDeptID")
-        rDataSummaryByDept("MaterialDeptCode") = rSummaryData("MaterialDeptCode")
-        rDataSummaryByDept("MaterialDeptName") = rSummaryData("MaterialDeptName")
+        rDataSummary("MaterialDeptID") = rSummaryData("MaterialDeptID")
+        rDataSummary("MaterialDeptCode") = rSummaryData("MaterialDeptCode")
+        rDataSummary("MaterialDeptName") = rSummaryData("MaterialDeptName")
 
-        rDataSummaryByDept("MaterialID") = -1
-        rDataSummaryByDept("MaterialCode") = ""
-        rDataSummaryByDept("MaterialName") = ""
-        rDataSummaryByDept("UnitName") = ""
+        rDataSummary("MaterialID") = -1
+        rDataSummary("MaterialCode") = ""
+        rDataSummary("MaterialName") = ""
+        rDataSummary("UnitName") = ""
 
         For iColumn = 0 To dtStockcardColumn.Rows.Count - 1
             If (dtStockcardColumn.Rows(iColumn).Item("IsPriceColumn") = 1) Then
                 If (rSummaryData(dtStockcardColumn.Rows(iColumn).Item("ColumnName")) <> 0) Then
-                    rDataSummaryByDept(dtStockcardColumn.Rows(iColumn).Item("ColumnName")) = _
+                    rDataSummary(dtStockcardColumn.Rows(iColumn).Item("ColumnName")) = _
                         Format(rSummaryData(dtStockcardColumn.Rows(iColumn).Item("ColumnName")), strFormatDecimal)
                 Else
-                    rDataSummaryByDept(dtStockcardColumn.Rows(iColumn).Item("ColumnName")) = ""
+                    rDataSummary(dtStockcardColumn.Rows(iColumn).Item("ColumnName")) = ""
                 End If
             Else
-                rDataSummaryByDept(dtStockcardColumn.Rows(iColumn).Item("ColumnName")) = ""
+                rDataSummary(dtStockcardColumn.Rows(iColumn).Item("ColumnName")) = ""
             End If
         Next
 
-        dtStockData.Rows.Add(rDataSummaryByDept)
+        dtStockData.Rows.Add(rDataSummary)
     End Sub
 
     ''' <summary>
@@ -1105,7 +1105,7 @@ Public Class StockCardModule
                                              ByVal orderMaterial As Integer, _
                                              ByVal staffID As Integer, _
                                              ByVal enableDocumentGroupSetting As Boolean) As DataTable
-        Dim dtInitAmount As DataTable
+        Dim dtMinimumStock As DataTable
         Dim dtData As DataTable
         Dim dtMaterialUnit As DataTable
         Dim fUnitRatio As Decimal
@@ -1128,7 +1128,7 @@ Public Class StockCardModule
         dtData.Columns.Add("MinimumAmount", Type.GetType("System.String"))
         dtData.Columns.Add("CurrentAmount", Type.GetType("System.String"))
 
-        dtInitAmount = StockcardSQL.ListMinimumStockMaterial(dbUtil, _
+        dtMinimumStock = StockcardSQL.ListMinimumStockMaterial(dbUtil, _
                                                              docConn, _
                                                              isListMaterialFromMonthlyStock, _
                                                              inventoryID, _
@@ -1142,12 +1142,12 @@ Public Class StockCardModule
                                                              enableDocumentGroupSetting, _
                                                              dtMaterialUnit)
 
-        For i = 0 To dtInitAmount.Rows.Count - 1
+        For i = 0 To dtMinimumStock.Rows.Count - 1
             iUnit = -1
             fUnitRatio = Decimal.One
 
             For j = 0 To dtMaterialUnit.Rows.Count - 1
-                If (dtMaterialUnit.Rows(j).Item("MaterialID") = dtInitAmount.Rows(i).Item("MaterialID")) Then
+                If (dtMaterialUnit.Rows(j).Item("MaterialID") = dtMinimumStock.Rows(i).Item("MaterialID")) Then
                     iUnit = j
                     fUnitRatio = CType(dtMaterialUnit.Rows(j).Item("UnitSmallRatio"), Decimal)
                     Exit For
@@ -1155,20 +1155,20 @@ Public Class StockCardModule
             Next
             rowData = dtData.NewRow
 
-            rowData("MaterialGroupID") = dtInitAmount.Rows(i).Item("MaterialGroupID")
-            rowData("MaterialGroupCode") = dtInitAmount.Rows(i).Item("MaterialGroupCode")
-            rowData("MaterialGroupName") = dtInitAmount.Rows(i).Item("MaterialGroupName")
+            rowData("MaterialGroupID") = dtMinimumStock.Rows(i).Item("MaterialGroupID")
+            rowData("MaterialGroupCode") = dtMinimumStock.Rows(i).Item("MaterialGroupCode")
+            rowData("MaterialGroupName") = dtMinimumStock.Rows(i).Item("MaterialGroupName")
 
-            rowData("MaterialDeptID") = dtInitAmount.Rows(i).Item("MaterialDeptID")
-            rowData("MaterialDeptCode") = dtInitAmount.Rows(i).Item("MaterialDeptCode")
-            rowData("MaterialDeptName") = dtInitAmount.Rows(i).Item("MaterialDeptName")
+            rowData("MaterialDeptID") = dtMinimumStock.Rows(i).Item("MaterialDeptID")
+            rowData("MaterialDeptCode") = dtMinimumStock.Rows(i).Item("MaterialDeptCode")
+            rowData("MaterialDeptName") = dtMinimumStock.Rows(i).Item("MaterialDeptName")
 
-            rowData("MaterialID") = dtInitAmount.Rows(i).Item("MaterialID")
-            rowData("MaterialCode") = dtInitAmount.Rows(i).Item("MaterialCode")
-            rowData("MaterialName") = dtInitAmount.Rows(i).Item("MaterialName")
+            rowData("MaterialID") = dtMinimumStock.Rows(i).Item("MaterialID")
+            rowData("MaterialCode") = dtMinimumStock.Rows(i).Item("MaterialCode")
+            rowData("MaterialName") = dtMinimumStock.Rows(i).Item("MaterialName")
 
-            rowData("MinimumAmount") = Format(dtInitAmount.Rows(i).Item("MinimumStock") / fUnitRatio, "#,##0.##")
-            rowData("CurrentAmount") = Format(dtInitAmount.Rows(i).Item("CurrentAmount") / fUnitRatio, "#,##0.##")
+            rowData("MinimumAmount") = Format(dtMinimumStock.Rows(i).Item("MinimumStock") / fUnitRatio, "#,##0.##")
+            rowData("CurrentAmount") = Format(dtMinimumStock.Rows(i).Item("CurrentAmount") / fUnitRatio, "#,##0.##")
             If (iUnit = -1) Then
                 rowData("UnitName") = ""
             Else
